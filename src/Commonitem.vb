@@ -331,9 +331,9 @@ Friend Module TrackingHelpers
                     oWebRequest.Proxy = oWebProxy
                 End If
 
-                Dim sr As New StreamReader(oWebRequest.GetResponse().GetResponseStream)
-                oTransaction.XMLResponse.LoadXml(sr.ReadToEnd())
-                sr.Close()
+                Using sr As New StreamReader(oWebRequest.GetResponse().GetResponseStream)
+                    oTransaction.XMLResponse.LoadXml(sr.ReadToEnd())
+                End Using
 
             Catch e As Exception ' no internet connection / url unavailibe / Exceptions returned in parsing XML
                 ' Any failure ends here, including a timeout or a response that is not valid
@@ -355,8 +355,8 @@ Friend Module TrackingHelpers
                 oWebRequest.Timeout = RequestTimeout
                 oWebRequest.Method = "POST"
                 ' ContentLength and the other headers must be set before GetRequestStream is
-                ' called; the value is the character count of the request text.
-                oWebRequest.ContentLength = oTransaction.RequestBuilder.ToString.Length
+                ' called; the value is the UTF-8 byte count the StreamWriter below writes.
+                oWebRequest.ContentLength = System.Text.Encoding.UTF8.GetByteCount(oTransaction.RequestBuilder.ToString)
                 oWebRequest.ContentType = "application/x-www-form-urlencoded"
 
                 If ProxyConfig.ProxyEnabled = True Then
@@ -383,9 +383,9 @@ Friend Module TrackingHelpers
                 sw.Write(oTransaction.RequestBuilder.ToString)
                 sw.Close()
 
-                Dim sr As New StreamReader(oWebRequest.GetResponse().GetResponseStream)
-                oTransaction.XMLResponse.LoadXml(sr.ReadToEnd())
-                sr.Close()
+                Using sr As New StreamReader(oWebRequest.GetResponse().GetResponseStream)
+                    oTransaction.XMLResponse.LoadXml(sr.ReadToEnd())
+                End Using
 
             Catch e As Exception ' no internet connection / url unavailibe / Exceptions returned in parsing XML
                 oTransaction.IsError = True
@@ -403,7 +403,7 @@ Friend Module TrackingHelpers
                 Dim oWebRequest As WebRequest = WebRequest.Create(strUrl)
                 oWebRequest.Timeout = RequestTimeout
                 oWebRequest.Method = "POST"
-                oWebRequest.ContentLength = oTransaction.RequestBuilder.ToString.Length
+                oWebRequest.ContentLength = System.Text.Encoding.UTF8.GetByteCount(oTransaction.RequestBuilder.ToString)
                 oWebRequest.ContentType = "application/x-www-form-urlencoded"
 
                 If ProxyConfig.ProxyEnabled = True Then
@@ -428,9 +428,9 @@ Friend Module TrackingHelpers
                 sw.Write(oTransaction.RequestBuilder.ToString)
                 sw.Close()
 
-                Dim sr As New StreamReader(oWebRequest.GetResponse().GetResponseStream)
-                oTransaction.XMLResponse.LoadXml(sr.ReadToEnd())
-                sr.Close()
+                Using sr As New StreamReader(oWebRequest.GetResponse().GetResponseStream)
+                    oTransaction.XMLResponse.LoadXml(sr.ReadToEnd())
+                End Using
 
             Catch e As Exception ' no internet connection / url unavailibe / Exceptions returned in parsing XML
                 oTransaction.IsError = True
@@ -463,11 +463,12 @@ Friend Module TrackingHelpers
     ''' </summary>
     Friend Function UnescapeXml(ByVal str As String) As String
         If IsNothing(str) = True Then Return ""
-        str = str.Replace("&amp;", "&")
         str = str.Replace("&lt;", "<")
         str = str.Replace("&gt;", ">")
         str = str.Replace("&apos;", "'")
         str = str.Replace("&quot;", """")
+        ' Ampersands go last, so "&amp;lt;" gives "&lt;" and is not unescaped twice.
+        str = str.Replace("&amp;", "&")
         Return str
     End Function
 

@@ -111,4 +111,17 @@ Public Class TrackingTests
         Assert.Equal("ERROR COMMUNICATING WITH USPS", oResponse.TransactionErrorMessage)
     End Sub
 
+    <Fact>
+    Public Sub PostsSendTextWithNonAsciiCharacters()
+        NewService("TESTUSER01")
+        For Each sCarrier As String In {"UPS", "DHL"}
+            Dim oTransaction As New TrackingContext()
+            oTransaction.RequestBuilder.Append("API=TrackV2&XML=<TrackRequest USERID=""TESTUSER01""><TrackID ID=""É1""></TrackID></TrackRequest>")
+            Dim sUrl As String = "http://127.0.0.1:" & moFixture.Port & "/ShippingAPI.dll"
+            If sCarrier = "UPS" Then TrackingHelpers.PostToUps(oTransaction, sUrl) Else TrackingHelpers.PostToDhl(oTransaction, sUrl)
+            Assert.False(oTransaction.IsError, sCarrier & ": " & oTransaction.TransactionErrorMessage)
+            Assert.Equal("Error", oTransaction.XMLResponse.DocumentElement.Name)
+        Next
+    End Sub
+
 End Class
