@@ -113,7 +113,8 @@ Public Class TrackingTests
 
     <Fact>
     Public Sub PostsSendTextWithNonAsciiCharacters()
-        NewService("TESTUSER01")
+        ' THE POSTS GO STRAIGHT TO THE STAND-IN, NOT THROUGH A PROXY AN EARLIER TEST LEFT SET
+        TrackingHelpers.ProxyConfig.ProxyEnabled = False
         For Each sCarrier As String In {"UPS", "DHL"}
             Dim oTransaction As New TrackingContext()
             oTransaction.RequestBuilder.Append("API=TrackV2&XML=<TrackRequest USERID=""TESTUSER01""><TrackID ID=""É1""></TrackID></TrackRequest>")
