@@ -190,7 +190,6 @@ Friend Module TrackingHelpers
     Private Const Zip9RawPattern As String = "^(\d{9})(?x)$"
     Private Const EmailPattern As String = "[A-Z0-9._%-]+@[A-Z0-9._%-]+\.[A-Z]{2,4}"
     Private Const PhoneRawPattern As String = "^(\d{10})(?x)$"
-    Private _regex As Regex
 
     ''' <summary>
     ''' One ProxySettings instance is shared by every request in this module; changing it
@@ -244,54 +243,54 @@ Friend Module TrackingHelpers
     Friend Function IsValidZip4Raw(ByVal str As String) As Boolean
         ' str must not be Nothing, as Regex raises ArgumentNullException for it. $ also
         ' matches before a final newline, so "1234" followed by a newline passes.
-        Return Regex.IsMatch(str, "^(\d{4})(?x)$")
+        Return Regex.IsMatch(str, Zip4RawPattern)
     End Function
 
     Friend Function GetZip4Raw(ByVal str As String) As String
         ' Returns "" when there is no match.
-        Return Regex.Match(str, "^(\d{4})(?x)$").ToString
+        Return Regex.Match(str, Zip4RawPattern).ToString
     End Function
 
     Friend Function GetZip5Raw(ByVal str As String) As String
         ' There is no $ anchor, so this takes the first five digits of a longer string:
         ' "12345-6789" gives "12345", and IsValidZip5Raw accepts it.
-        Return Regex.Match(str, "^(\d{5})(?x)").ToString
+        Return Regex.Match(str, Zip5RawPattern).ToString
     End Function
 
     Friend Function IsValidZip5Raw(ByVal str As String) As Boolean
-        Return Regex.IsMatch(str, "^(\d{5})(?x)")
+        Return Regex.IsMatch(str, Zip5RawPattern)
     End Function
 
     Friend Function IsValidZip9(ByVal str As String) As Boolean
         ' The hyphen is required; "12345-6789" passes, while "123456789" only passes
         ' IsValidZip9Raw.
-        Return Regex.IsMatch(str, "^(\d{5})-(\d{4})(?x)$")
+        Return Regex.IsMatch(str, Zip9Pattern)
     End Function
 
     Friend Function GetZip9(ByVal str As String) As String
-        Return Regex.Match(str, "^(\d{5})-(\d{4})(?x)$").ToString
+        Return Regex.Match(str, Zip9Pattern).ToString
     End Function
 
     Friend Function GetZip9Raw(ByVal str As String) As String
-        Return Regex.Match(str, "^(\d{9})(?x)$").ToString
+        Return Regex.Match(str, Zip9RawPattern).ToString
     End Function
 
     Friend Function IsValidZip9Raw(ByVal str As String) As Boolean
-        Return Regex.IsMatch(str, "^(\d{9})(?x)$")
+        Return Regex.IsMatch(str, Zip9RawPattern)
     End Function
 
     Friend Function GetEmail(ByVal str As String) As String
-        Return Regex.Match(str, "[A-Z0-9._%-]+@[A-Z0-9._%-]+\.[A-Z]{2,4}", RegexOptions.IgnoreCase).ToString
+        Return Regex.Match(str, EmailPattern, RegexOptions.IgnoreCase).ToString
     End Function
 
     Friend Function IsValidEmail(ByVal str As String) As Boolean
-        Return Regex.IsMatch(str, "[A-Z0-9._%-]+@[A-Z0-9._%-]+\.[A-Z]{2,4}", RegexOptions.IgnoreCase)
+        Return Regex.IsMatch(str, EmailPattern, RegexOptions.IgnoreCase)
     End Function
 
     Friend Function IsValidPhoneRaw(ByVal str As String) As Boolean
         ' Exactly ten digits with nothing else; "555-123-4567" fails until reduced by
         ' ExtractDigits.
-        Return Regex.IsMatch(str, "^(\d{10})(?x)$")
+        Return Regex.IsMatch(str, PhoneRawPattern)
     End Function
 
 #End Region
