@@ -447,9 +447,8 @@ Friend Module TrackingHelpers
 
 
     Friend Function GetAssemblyVersion() As String
-        Dim strAssemblyVersion As String = ""
-        strAssemblyVersion = FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly.Location).ProductMajorPart & "." & FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly.Location).ProductMinorPart
-        Return strAssemblyVersion
+        Dim oVersionInfo As FileVersionInfo = FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly.Location)
+        Return oVersionInfo.ProductMajorPart & "." & oVersionInfo.ProductMinorPart
     End Function
 
 #End Region
