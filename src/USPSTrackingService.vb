@@ -492,7 +492,7 @@ Friend Class TrackRequestProcessor
     ''' SECONDARY REQUEST URL TO SEND REQUEST TO WHEN TEST TRANSACTIONS ARE BEING PERFORMED
     ''' </summary>
     ''' <remarks></remarks>
-    Private Const cTestRequest As String = "http://testing.shippingapis.com/ShippingAPITest.dll?API=TrackV2&XML="
+    Private Const cTestEndPoint As String = "http://testing.shippingapis.com/ShippingAPITest.dll?API=TrackV2&XML="
 
 
 
@@ -581,7 +581,7 @@ Friend Class TrackRequestProcessor
 
         ' PREPARE THE REQUEST XML
         If bTestFlag = True Then
-            TransResponse.RequestBuilder.Append(cTestRequest)
+            TransResponse.RequestBuilder.Append(cTestEndPoint)
         Else
             TransResponse.RequestBuilder.Append(cEndPoint)
         End If
@@ -604,7 +604,7 @@ Friend Class TrackRequestProcessor
     ''' <param name="Response"></param>
     ''' <param name="sTrackingNumbers"></param>
     ''' <remarks></remarks>
-    Private Sub ExtractRequest(ByVal TransResponse As TrackingContext, ByRef Response As USPSTrackingResponse, ByVal sTrackingNumbers() As String)
+    Private Sub BuildErrorResponse(ByVal TransResponse As TrackingContext, ByRef Response As USPSTrackingResponse, ByVal sTrackingNumbers() As String)
 
         Response = New USPSTrackingResponse
         Response.ErrorText = TransResponse.TransactionErrorMessage
@@ -657,7 +657,7 @@ Friend Class TrackRequestProcessor
 
                 GenerateRequestXML(TransResponse, sTrackingNumbers, LicenseData, bTestFlag)
                 TrackingHelpers.SendGetRequest(TransResponse)
-                ExtractResponse(TransResponse)
+                CheckForUSPSError(TransResponse)
                 ExtractResponse(TransResponse, Response, sTrackingNumbers)
 
             End If
@@ -665,7 +665,7 @@ Friend Class TrackRequestProcessor
 
         ' IF ERROR OCCURED AT ANY POINT THEN LOAD ERROR INTO RETURN VALUE AND EXIT
         If TransResponse.IsError Then
-            ExtractRequest(TransResponse, Response, sTrackingNumbers)
+            BuildErrorResponse(TransResponse, Response, sTrackingNumbers)
         Else
             Response.Successful = True
         End If
@@ -751,7 +751,7 @@ Friend Class TrackRequestProcessor
     ''' </summary>
     ''' <param name="TransResponse"></param>
     ''' <remarks></remarks>
-    Private Sub ExtractResponse(ByVal TransResponse As TrackingContext)
+    Private Sub CheckForUSPSError(ByVal TransResponse As TrackingContext)
         ' LOOKS FOR A MAJOR USPS ERROR
         If TransResponse.IsError = False AndAlso ( _
             TransResponse.XMLResponse.SelectNodes("./Error").Count) Then
@@ -790,7 +790,7 @@ Friend Class FieldTrackRequestProcessor
     ''' TRACKFIELD TEST REQUEST USPS URL TO POST TO
     ''' </summary>
     ''' <remarks></remarks>
-    Private Const cTestRequest As String = "http://testing.shippingapis.com/ShippingAPITest.dll?API=TrackV2&XML="
+    Private Const cTestEndPoint As String = "http://testing.shippingapis.com/ShippingAPITest.dll?API=TrackV2&XML="
 
     ''' <summary>
     ''' PROD REQUEST USPS URL TO POST TO
@@ -890,7 +890,7 @@ Friend Class FieldTrackRequestProcessor
 
         If bTestFlag = True Then
             ' BUILD OUT REQUEST XML
-            TransResponse.RequestBuilder.Append(cTestRequest)
+            TransResponse.RequestBuilder.Append(cTestEndPoint)
         Else
             ' BUILD OUT REQUEST XML
             TransResponse.RequestBuilder.Append(cEndPoint)
@@ -911,7 +911,7 @@ Friend Class FieldTrackRequestProcessor
     ''' <param name="Response"></param>
     ''' <param name="sTrackingNumbers"></param>
     ''' <remarks></remarks>
-    Private Sub ExtractRequest(ByVal TransResponse As TrackingContext, ByRef Response As USPSFieldTrackingResponse, ByVal sTrackingNumbers() As String)
+    Private Sub BuildErrorResponse(ByVal TransResponse As TrackingContext, ByRef Response As USPSFieldTrackingResponse, ByVal sTrackingNumbers() As String)
 
         Response = New USPSFieldTrackingResponse
         Response.ErrorText = TransResponse.TransactionErrorMessage
@@ -962,7 +962,7 @@ Friend Class FieldTrackRequestProcessor
                 ' BUILD OUT THE REQUEST XML
                 GenerateRequestXML(TransResponse, sTrackingNumbers, LicenseData, bTestRequest)
                 TrackingHelpers.SendGetRequest(TransResponse)
-                ExtractResponse(TransResponse)
+                CheckForUSPSError(TransResponse)
 
                 ' PROCESSES THE RESPONSE OBJECT FROM USPS AND RUNS POST RUN ERROR CHECK
                 ExtractResponse(TransResponse, Response, sTrackingNumbers)
@@ -972,7 +972,7 @@ Friend Class FieldTrackRequestProcessor
 
         ' INSTANTIATE GENERIC ERROR OBJECT FOR OUTSOURCING TO USER
         If TransResponse.IsError Then
-            ExtractRequest(TransResponse, Response, sTrackingNumbers)
+            BuildErrorResponse(TransResponse, Response, sTrackingNumbers)
 
         Else
             Response.Successful = True
@@ -1122,7 +1122,7 @@ Friend Class FieldTrackRequestProcessor
     End Sub
 
 
-    Private Sub ExtractResponse(ByVal TransResponse As TrackingContext)
+    Private Sub CheckForUSPSError(ByVal TransResponse As TrackingContext)
 
         ' LOOKS FOR A MAJOR USPS ERROR
         If TransResponse.IsError = False AndAlso ( _
